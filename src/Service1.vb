@@ -90,6 +90,18 @@ Public Class Service1
         sw.Dispose()
     End Sub
 
+    Protected Overrides Sub OnPause()
+        reloj.Stop()
+    End Sub
+
+    Protected Overrides Sub OnContinue()
+        reloj.Start()
+    End Sub
+
+    Protected Overrides Sub OnShutdown()
+        OnStop()
+    End Sub
+
     Private Sub reloj_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles reloj.Elapsed
         reloj.Stop()
         loguear("-Reloj")
@@ -103,7 +115,7 @@ Public Class Service1
     Dim bytCommand(-1) As Byte
     Dim paquete(-1) As Byte
     Dim udpClient As New UdpClient()
-    Dim conStr As String = "Data Source=192.168.0.3;Database=localizarbackup;uid=sa;pwd=<password>"
+    Dim conStr As String = My.Settings.conStr
     Dim oCon As New SqlConnection(conStr)
 
     Public Property Hora() As String
@@ -269,7 +281,7 @@ Public Class Service1
                             udpClient.Connect(rr("ip").ToString, rr("port").ToString)
                             udpClient.Send(bytCommand, bytCommand.Length)
                         Else
-                            udpClient.Connect("203.0.113.49", 4097)
+                            udpClient.Connect(My.Settings.ipDefecto, My.Settings.puertoDefecto)
                             udpClient.Send(bytCommand, bytCommand.Length)
                         End If
                     End If

@@ -43,6 +43,33 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=192.168.0.3;Database=localizarbackup;uid=sa;pwd=<password>")>  _
+        Public ReadOnly Property conStr() As String
+            Get
+                Return CType(Me("conStr"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("203.0.113.49")>  _
+        Public ReadOnly Property ipDefecto() As String
+            Get
+                Return CType(Me("ipDefecto"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("4097")>  _
+        Public ReadOnly Property puertoDefecto() As Integer
+            Get
+                Return CType(Me("puertoDefecto"),Integer)
+            End Get
+        End Property
     End Class
 End Namespace
 
