@@ -84,6 +84,10 @@ Public Class Service1Tests
             cmd.ExecuteNonQuery()
         End Using
         Dim receptores As UdpClient() = {New UdpClient(New IPEndPoint(IPAddress.Loopback, 14101)), New UdpClient(New IPEndPoint(IPAddress.Loopback, 14102)), New UdpClient(New IPEndPoint(IPAddress.Loopback, 14097))}
+        ' The users' regional settings, which armarFecha assumes: a ten-character day/month/year short date.
+        Dim cultura As Globalization.CultureInfo = CType(Globalization.CultureInfo.CurrentCulture.Clone(), Globalization.CultureInfo)
+        cultura.DateTimeFormat.ShortDatePattern = "dd/MM/yyyy"
+        Threading.Thread.CurrentThread.CurrentCulture = cultura
         Dim s As Service1 = Nuevo()
         Llamar(s, "OnStart", New Object() {Nothing})
         Llamar(s, "reloj_Elapsed", Nothing, Nothing)
