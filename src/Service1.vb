@@ -82,12 +82,15 @@ Public Class Service1
     End Sub
 
     Protected Overrides Sub OnStop()
-        reloj.Stop()
-        reloj.Dispose()
-        loguear("Fin")
-        ' Close the writer only after "Fin" is written, or that last line is lost.
-        sw.Close()
-        sw.Dispose()
+        ' Waits for a tick in progress, which still uses the timer and the writer.
+        SyncLock sw
+            reloj.Stop()
+            reloj.Dispose()
+            loguear("Fin")
+            ' Close the writer only after "Fin" is written, or that last line is lost.
+            sw.Close()
+            sw.Dispose()
+        End SyncLock
     End Sub
 
     Protected Overrides Sub OnPause()
@@ -103,11 +106,15 @@ Public Class Service1
     End Sub
 
     Private Sub reloj_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles reloj.Elapsed
-        reloj.Stop()
-        loguear("-Reloj")
-        enviarDatos()
-        loguear("-Fin Reloj")
-        reloj.Start()
+        SyncLock sw
+            ' A tick that waited for OnStop finds the writer closed and does nothing.
+            If sw.BaseStream Is Nothing Then Exit Sub
+            reloj.Stop()
+            loguear("-Reloj")
+            enviarDatos()
+            loguear("-Fin Reloj")
+            reloj.Start()
+        End SyncLock
     End Sub
 
     Dim fechaActual As String
@@ -174,9 +181,9 @@ Public Class Service1
     Private Sub armarFecha(Optional ByVal pFecha As String = "")
         'fecha
         If pFecha = "" Then
-            Dim sFecha As String = Now.Date
-            ' Takes positions 0-1, 3-4 and 8-9 of the date text, so a ten-character day/month/year
-            ' form yields six digits.
+            Dim sFecha As String = Now.Date.ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
+            ' Takes positions 0-1, 3-4 and 8-9 of the date written as dd/MM/yyyy, whatever the
+            ' machine's short date, so it yields six digits.
             Fecha = sFecha.Substring(0, 2) + sFecha.Substring(3, 2) + sFecha.Substring(8, 2)
         Else
             Fecha = pFecha.Substring(0, 2) + pFecha.Substring(3, 2) + pFecha.Substring(8, 2)
@@ -188,7 +195,7 @@ Public Class Service1
         ' The hour is shifted by +3. When that passes midnight, Fecha is moved to the next day.
         If (Now.TimeOfDay.Hours + 3) >= 24 Then
             tmp = "0" & Now.AddHours(3).Hour
-            armarFecha(Now.Date.AddDays(1))
+            armarFecha(Now.Date.AddDays(1).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture))
         Else
             tmp = Now.AddHours(3).Hour
         End If

@@ -84,10 +84,8 @@ Public Class Service1Tests
             cmd.ExecuteNonQuery()
         End Using
         Dim receptores As UdpClient() = {New UdpClient(New IPEndPoint(IPAddress.Loopback, 14101)), New UdpClient(New IPEndPoint(IPAddress.Loopback, 14102)), New UdpClient(New IPEndPoint(IPAddress.Loopback, 14097))}
-        ' The users' regional settings, which armarFecha assumes: a ten-character day/month/year short date.
-        Dim cultura As Globalization.CultureInfo = CType(Globalization.CultureInfo.CurrentCulture.Clone(), Globalization.CultureInfo)
-        cultura.DateTimeFormat.ShortDatePattern = "dd/MM/yyyy"
-        Threading.Thread.CurrentThread.CurrentCulture = cultura
+        ' A machine whose short date is month/day/year: the packet still carries day, month and year.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
         Dim s As Service1 = Nuevo()
         Llamar(s, "OnStart", New Object() {Nothing})
         Llamar(s, "reloj_Elapsed", Nothing, Nothing)
@@ -100,6 +98,7 @@ Public Class Service1Tests
             receptores(i).Client.ReceiveTimeout = 5000
             Dim paquete As String = Text.Encoding.ASCII.GetString(receptores(i).Receive(Nothing))
             Assert.Matches("^>RGP\d{12}" & esperados(i) & "#0203;\*[0-9A-F]{2}<$", paquete)
+            Assert.InRange((Now.AddHours(3) - Date.ParseExact(paquete.Substring(4, 12), "ddMMyyHHmmss", Nothing)).TotalSeconds, 0, 30)
             Dim suma As Integer = 0
             For Each c As Char In paquete.Substring(0, paquete.Length - 4)
                 suma = suma Xor AscW(c)
