@@ -167,10 +167,8 @@ Public Class Service1
     End Function
 
     Private Function crc(ByVal paq As String) As String
-        Dim bArray As New BitArray(ASCII.GetBytes(paq))
         Dim vcrc As Integer = 0
-        Dim sAux As String = paq
-        For Each c As Char In sAux
+        For Each c As Char In paq
             ' XOR of every character code, as two uppercase hex digits. Example: "AB" is 0x41 Xor
             ' 0x42, giving "03".
             vcrc = vcrc Xor Asc(c)
