@@ -277,7 +277,7 @@ Public Class Service1
                     ' Rows with IP "0" or empty send nothing but are still marked sent below.
                     If rr("ip").ToString <> "0" And rr("ip").ToString <> "" Then
 
-                        Dim pkt As String = armarPaquete(rr(0).ToString, CDbl(rr(1)), rr(2), rr(6))
+                        Dim pkt As String = armarPaquete(rr(0).ToString, rr(1), rr(2), rr(6))
                         loguear("---" & pkt)
                         bytCommand = ASCII.GetBytes(pkt)
                         If rr("ip").ToString <> "None" Then
